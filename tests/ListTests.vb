@@ -1,0 +1,72 @@
+Imports System.Windows.Forms
+
+''' <summary>Start, the file list and the settings: jobs 1, 2, 3 and 6.</summary>
+Public Class ListTests
+
+    <Fact>
+    Public Sub StartClearsTempFilesAndPutsTheSavedFilterBack()
+        Dim programFolder As String = Application.StartupPath
+        Directory.CreateDirectory(Path.Combine(programFolder, "temp-icoview"))
+        File.WriteAllText(Path.Combine(programFolder, "temp-icoview", "temp1.png"), "x")
+        File.WriteAllText(Path.Combine(programFolder, "temp9.ico"), "x")
+        ICOView.My.Settings.filter = "*.cur"
+        Using f = OpenForm()
+            Assert.Equal("*.cur", f.TextBox2.Text)
+            Assert.False(Directory.Exists(Path.Combine(programFolder, "temp-icoview")))
+            Assert.False(File.Exists(Path.Combine(programFolder, "temp9.ico")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AddingAFileTwiceListsItOnce()
+        Dim filePath As String = WriteFile(NewFolder(), "a.ico", New Byte() {1})
+        Using f = OpenForm()
+            Run(f, "addFiles", CObj(New String() {filePath}))
+            Run(f, "addFiles", CObj(New String() {filePath}))
+            Assert.Equal(New Object() {"a.ico"}, f.lstFiles.Items.Cast(Of Object)().ToArray())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AFolderLoadTakesFilesThatFitTheFilterInEverySubfolder()
+        Dim folder As String = NewFolder()
+        Directory.CreateDirectory(Path.Combine(folder, "sub"))
+        WriteFile(folder, "a.ico", New Byte() {1})
+        WriteFile(folder, "b.txt", New Byte() {1})
+        WriteFile(Path.Combine(folder, "sub"), "c.ico", New Byte() {1})
+        Using f = OpenForm()
+            f.TextBox2.Text = "*.ico"
+            Run(f, "LoadFilesFromFolder", folder)
+            Assert.Equal(New Object() {"a.ico", "c.ico"}, f.lstFiles.Items.Cast(Of Object)().OrderBy(Function(n) n).ToArray())
+            Assert.False(CBool(GetField(f, "isBusy")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EscapeCancelsALoadAndClosingIsRefusedWhileItRuns()
+        Using f = OpenForm()
+            SetField(f, "isBusy", True)
+            Run(f, "Form1_KeyDown", f, New KeyEventArgs(Keys.Escape))
+            Assert.Equal("Cancelled!", f.Label3.Text)
+            Dim closing As New FormClosingEventArgs(CloseReason.UserClosing, False)
+            Run(f, "Form1_FormClosing", f, closing)
+            Assert.True(closing.Cancel)
+            SetField(f, "isBusy", False)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SavedFolderAndFilterComeBackAtTheNextStart()
+        Dim folder As String = NewFolder()
+        Using f = OpenForm()
+            SetField(f, "primaryDirName", folder)
+            f.TextBox2.Text = "*.bmp"
+            Run(f, "SaveSettings")
+        End Using
+        ICOView.My.Settings.Reload()
+        Using f = OpenForm()
+            Assert.Equal("*.bmp", f.TextBox2.Text)
+            Assert.Equal(folder, GetField(f, "primaryDirName"))
+        End Using
+    End Sub
+End Class
