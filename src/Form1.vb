@@ -161,7 +161,7 @@ Public Class Form1
                         ' extraction therefore gets a new name through counter1 instead of
                         ' overwriting the previous file.
                         System.IO.File.WriteAllBytes(Application.StartupPath & "\temp-icoview\temp" & counter1.ToString & ".ico", newBytes)
-                        PictureBox1.Image = System.Drawing.Image.FromFile(Application.StartupPath & "\temp-icoview\temp" & counter1.ToString & ".ico")
+                        PictureBox1.Image = System.Drawing.Image.FromFile(Application.StartupPath & "/temp-icoview/temp" & counter1.ToString & ".ico")
                         Button1.Visible = True
 
                     End If
@@ -199,7 +199,7 @@ Public Class Form1
 
 
                 Try
-                    PictureBox1.Image = System.Drawing.Image.FromFile(Application.StartupPath & "\temp-icoview\" & secondaryFilename & "-" & counter1.ToString & ".png")
+                    PictureBox1.Image = System.Drawing.Image.FromFile(Application.StartupPath & "/temp-icoview/" & secondaryFilename & "-" & counter1.ToString & ".png")
                 Catch
                     ToolStripStatusLabel1.Text = filePath
                     MsgBox("Error!")
@@ -274,7 +274,7 @@ Public Class Form1
                 End Using
 
                 Try
-                    PictureBox1.Image = System.Drawing.Image.FromFile(Application.StartupPath & "\temp-icoview\" & secondaryFilename & "-" & counter1.ToString & ".png")
+                    PictureBox1.Image = System.Drawing.Image.FromFile(Application.StartupPath & "/temp-icoview/" & secondaryFilename & "-" & counter1.ToString & ".png")
                 Catch
                     ToolStripStatusLabel1.Text = filePath
                     MsgBox("Error!")
@@ -321,7 +321,7 @@ Public Class Form1
 
                     If totalIconCount = 1 Then
                         Button1.Visible = False
-                        PictureBox1.Image = System.Drawing.Image.FromFile(Application.StartupPath & "\temp" & counter2.ToString & ".ico")
+                        PictureBox1.Image = System.Drawing.Image.FromFile(Application.StartupPath & "/temp" & counter2.ToString & ".ico")
 
                     Else
 
@@ -355,7 +355,7 @@ Public Class Form1
                         newBytes(20) = &H0
                         counter1 += 1
                         System.IO.File.WriteAllBytes(Application.StartupPath & "\temp-icoview\temp" & counter1.ToString & ".ico", newBytes)
-                        PictureBox1.Image = System.Drawing.Image.FromFile(Application.StartupPath & "\temp-icoview\temp" & counter1.ToString & ".ico")
+                        PictureBox1.Image = System.Drawing.Image.FromFile(Application.StartupPath & "/temp-icoview/temp" & counter1.ToString & ".ico")
                         Button1.Visible = True
 
                     End If
@@ -665,6 +665,7 @@ Public Class Form1
                 isBusy = True
                 addFiles(OpenFileDialog1.FileNames)
                 isBusy = False
+                Button1.Enabled = True
 
             End If
         End If
@@ -970,7 +971,7 @@ Public Class Form1
             End Using
 
             Try
-                PictureBox1.Image = System.Drawing.Image.FromFile(Application.StartupPath & "\temp-icoview\" & secondaryFilename & "-" & counter1.ToString & ".png")
+                PictureBox1.Image = System.Drawing.Image.FromFile(Application.StartupPath & "/temp-icoview/" & secondaryFilename & "-" & counter1.ToString & ".png")
             Catch
                 ToolStripStatusLabel1.Text = primaryFolderNames(lstFiles.SelectedIndex + 1)
                 MsgBox("Error!")
@@ -1127,7 +1128,7 @@ Public Class Form1
             End Using
 
             Try
-                PictureBox1.Image = System.Drawing.Image.FromFile(Application.StartupPath & "\temp-icoview\" & secondaryFilename & "-" & counter1.ToString & ".png")
+                PictureBox1.Image = System.Drawing.Image.FromFile(Application.StartupPath & "/temp-icoview/" & secondaryFilename & "-" & counter1.ToString & ".png")
             Catch
                 ToolStripStatusLabel1.Text = filePath
                 MsgBox("Error!")
