@@ -9,8 +9,24 @@ Imports System.Reflection
 ''' </summary>
 Friend Module Harness
 
+    Private answer As String
+    Private answered As Integer
+
+    ''' <summary>
+    ''' Opens Form1 with a timer that answers its modal dialogs, so that none blocks a test: by
+    ''' the button that Answering names, else by the first button.
+    ''' </summary>
     Function OpenForm() As ICOView.Form1
         Dim f As New ICOView.Form1()
+        Dim t As New Timer() With {.Interval = 200}
+        AddHandler t.Tick, Sub()
+                               For Each dialog As Form In Application.OpenForms.Cast(Of Form)().Where(Function(o) o.Modal).ToArray()
+                                   answered += 1
+                                   dialog.Controls.OfType(Of Button)().First(Function(b) answer Is Nothing OrElse b.Text = answer).PerformClick()
+                               Next
+                           End Sub
+        AddHandler f.Disposed, Sub() t.Dispose()
+        t.Start()
         f.Show()
         Return f
     End Function
@@ -44,6 +60,18 @@ Friend Module Harness
         Run(f, "addFiles", CObj(filePaths))
         f.lstFiles.SelectedIndex = f.lstFiles.Items.Count - 1
     End Sub
+
+    ''' <summary>
+    ''' Runs action; each modal dialog that it opens is answered by a click on the button with this
+    ''' text. Returns how many were answered.
+    ''' </summary>
+    Function Answering(button As String, action As Action) As Integer
+        answer = button
+        answered = 0
+        action()
+        answer = Nothing
+        Return answered
+    End Function
 
     Function Pixel(f As ICOView.Form1, x As Integer, y As Integer) As Integer
         Return CType(f.PictureBox1.Image, Bitmap).GetPixel(x, y).ToArgb()
