@@ -1057,6 +1057,9 @@ Public Class Form1
     Private Sub Button3_Click(sender As Object, e As EventArgs) Handles Button3.Click 'Batch save
         Dim filePath As String
 
+        ' The converter writes its PNGs into temp-icoview, which Load has removed.
+        My.Computer.FileSystem.CreateDirectory(Application.StartupPath & "\temp-icoview")
+
         ' Starts at 1 because slot 0 of the path array is empty.
         For idx As Integer = 1 To primaryFolderNames.Length - 1
 
