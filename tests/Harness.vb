@@ -9,8 +9,17 @@ Imports System.Reflection
 ''' </summary>
 Friend Module Harness
 
+    ''' <summary>
+    ''' Starts the timer scheduler now: xunit's runner first starts it as the process ends, and
+    ''' Mono, aborting that thread inside the scheduler's static constructor, then crashes.
+    ''' </summary>
+    Sub New()
+        Threading.Tasks.Task.Delay(1).Wait()
+    End Sub
+
     Private answer As String
     Private answered As Integer
+    Private typed As String
 
     ''' <summary>
     ''' Opens Form1 with a timer that answers its modal dialogs, so that none blocks a test: by
@@ -22,6 +31,9 @@ Friend Module Harness
         AddHandler t.Tick, Sub()
                                For Each dialog As Form In Application.OpenForms.Cast(Of Form)().Where(Function(o) o.Modal).ToArray()
                                    answered += 1
+                                   For Each box As ComboBox In dialog.Controls.OfType(Of ComboBox)().Where(Function(c) typed IsNot Nothing AndAlso c.DropDownStyle = ComboBoxStyle.DropDown)
+                                       box.Text = typed
+                                   Next
                                    dialog.Controls.OfType(Of Button)().First(Function(b) answer Is Nothing OrElse b.Text = answer).PerformClick()
                                Next
                            End Sub
@@ -63,10 +75,11 @@ Friend Module Harness
 
     ''' <summary>
     ''' Runs action; each modal dialog that it opens is answered by a click on the button with this
-    ''' text. Returns how many were answered.
+    ''' text, after typing fileName, if given, into a file dialog. Returns how many were answered.
     ''' </summary>
-    Function Answering(button As String, action As Action) As Integer
+    Function Answering(button As String, action As Action, Optional fileName As String = Nothing) As Integer
         answer = button
+        typed = fileName
         answered = 0
         action()
         answer = Nothing

@@ -1,4 +1,4 @@
-''' <summary>Showing a selected file: jobs 7, 12, 13, 14 and 15.</summary>
+''' <summary>Showing, saving and hovering over a listed file: jobs 7, 12, 13, 14, 15, 17 and 20.</summary>
 Public Class ViewTests
 
     <Fact>
@@ -72,12 +72,48 @@ Public Class ViewTests
     End Sub
 
     <Fact>
-    Public Sub AnotherFileShowsOnlyItsPathAndSize()
-        Dim filePath As String = WriteFile(NewFolder(), "notes.txt", Text.Encoding.ASCII.GetBytes("BM not a picture"))
+    Public Sub OtherFilesAndFaultsShowNoPicture()
+        Dim folder As String = NewFolder()
+        Dim filePath As String = WriteFile(folder, "notes.txt", Text.Encoding.ASCII.GetBytes("BM not a picture"))
+        Dim gone As String = WriteFile(folder, "gone.ico", WindowsIcon(1, {Color.Red}, 16))
         Using f = OpenForm()
             Pick(f, filePath)
             Assert.Null(f.PictureBox1.Image)
             Assert.Equal(filePath & ";  16", f.ToolStripStatusLabel1.Text)
+
+            File.Delete(gone)
+            Assert.Equal(1, Answering("OK", Sub() Pick(f, gone)))
+            Assert.Equal(filePath & ";  16", f.ToolStripStatusLabel1.Text)
+
+            Dim broken As String = WriteFile(folder, "broken.ico", New Byte() {0, 0, 1, 0, 1, 0, 9, 9})
+            Assert.Equal(1, Answering("OK", Sub() Pick(f, broken)))
+            Assert.Null(f.PictureBox1.Image)
+            Assert.Equal(broken & ";  8", f.ToolStripStatusLabel1.Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ThePictureIsSavedInTheChosenType()
+        Dim target As String = Path.Combine(NewFolder(), "saved.bmp")
+        Using f = OpenForm()
+            Pick(f, WriteFile(NewFolder(), "one.ico", WindowsIcon(1, {Color.Red}, 16)))
+            f.SaveFileDialog1.FilterIndex = 3
+            Answering("Save", Sub() f.ToolStripMenuItem5.PerformClick(), target)
+        End Using
+        Using saved As Image = Image.FromFile(target)
+            Assert.Equal(Imaging.ImageFormat.Bmp.Guid, saved.RawFormat.Guid)
+            Assert.Equal(New Size(16, 16), saved.Size)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub HoveringAnItemShowsItsFolder()
+        Dim folder As String = NewFolder()
+        Using f = OpenForm()
+            Run(f, "addFiles", CObj(New String() {WriteFile(folder, "a.ico", New Byte() {1})}))
+            Dim item As Rectangle = f.lstFiles.GetItemRectangle(0)
+            Run(f, "lstFiles_MouseMove", f.lstFiles, New MouseEventArgs(MouseButtons.None, 0, item.X + 1, item.Y + 1, 0))
+            Assert.Equal(folder, f.ToolTip1.GetToolTip(f.lstFiles))
         End Using
     End Sub
 End Class
