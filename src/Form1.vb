@@ -640,7 +640,8 @@ Public Class Form1
         If isBusy Then
             isCancelled = True
             e.Cancel = True
-        Else
+        ElseIf e.CloseReason <> CloseReason.ApplicationExitCall Then
+            ' Application.Exit raises FormClosing again under Mono; that call has nothing to add.
             SaveSettings()
             System.Windows.Forms.Application.Exit()
 

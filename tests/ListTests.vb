@@ -61,7 +61,7 @@ Public Class ListTests
         Using f = OpenForm()
             SetField(f, "primaryDirName", folder)
             f.TextBox2.Text = "*.bmp"
-            Run(f, "SaveSettings")
+            f.Close()
         End Using
         ICOView.My.Settings.Reload()
         Using f = OpenForm()
