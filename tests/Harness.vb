@@ -15,7 +15,13 @@ Friend Module Harness
     ''' </summary>
     Sub New()
         Threading.Tasks.Task.Delay(1).Wait()
+        If Directory.Exists(InputRoot) Then
+            Directory.Delete(InputRoot, True)
+        End If
     End Sub
+
+    ''' <summary>Input files of this run; the next run removes them.</summary>
+    Private ReadOnly InputRoot As String = Path.Combine(Path.GetTempPath(), "icoview-tests")
 
     Private answer As String
     Private answered As Integer
@@ -56,7 +62,7 @@ Friend Module Harness
     End Sub
 
     Function NewFolder() As String
-        Dim folder As String = Path.Combine(Path.GetTempPath(), "icoview-test-" & Guid.NewGuid().ToString("N"))
+        Dim folder As String = Path.Combine(InputRoot, Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(folder)
         Return folder
     End Function
