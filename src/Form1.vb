@@ -740,6 +740,8 @@ Public Class Form1
                 Label3.Text = "Loading!"
                 ConfigControls(False)
                 LoadFilesFromFolder(primaryDirName)
+                ' The load runs until the whole tree is scanned, not just the first subfolder.
+                isBusy = False
                 ConfigControls(True)
                 System.Threading.Thread.Sleep(500)
 
@@ -785,8 +787,6 @@ Public Class Form1
             Next
         Catch ex As Exception
 
-        Finally
-            isBusy = False
         End Try
 
     End Sub

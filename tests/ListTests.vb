@@ -36,16 +36,18 @@ Public Class ListTests
         WriteFile(Path.Combine(folder, "sub"), "c.ico", New Byte() {1})
         Using f = OpenForm()
             f.TextBox2.Text = "*.ico"
-            Run(f, "LoadFilesFromFolder", folder)
+            SetField(f, "primaryDirName", folder)
+            Answering("OK", Sub() f.btnFromfolder.PerformClick())
             Assert.Equal(New Object() {"a.ico", "c.ico"}, f.lstFiles.Items.Cast(Of Object)().OrderBy(Function(n) n).ToArray())
-            Assert.False(CBool(GetField(f, "isBusy")))
+            Assert.Equal("Ready!", f.Label3.Text)
         End Using
     End Sub
 
     <Fact>
-    Public Sub EscapeCancelsALoadAndClosingIsRefusedWhileItRuns()
+    Public Sub EscapeAndClosingStopALoadAfterASubfolderIsDone()
         Using f = OpenForm()
-            SetField(f, "isBusy", True)
+            ' A subfolder's scan ends, as in the loop of its parent; the keys come next.
+            Run(f, "LoadFilesFromFolder", NewFolder())
             Run(f, "Form1_KeyDown", f, New KeyEventArgs(Keys.Escape))
             Assert.Equal("Cancelled!", f.Label3.Text)
             Dim closing As New FormClosingEventArgs(CloseReason.UserClosing, False)
@@ -61,7 +63,10 @@ Public Class ListTests
         Using f = OpenForm()
             SetField(f, "primaryDirName", folder)
             f.TextBox2.Text = "*.bmp"
-            f.Close()
+            Run(f, "SaveSettings")
+            ' Application.Exit, after Exit or closing the window, raises FormClosing once more.
+            Run(f, "Form1_FormClosing", f, New FormClosingEventArgs(CloseReason.ApplicationExitCall, False))
+            Assert.False(f.IsDisposed)
         End Using
         ICOView.My.Settings.Reload()
         Using f = OpenForm()
