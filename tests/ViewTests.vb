@@ -98,6 +98,7 @@ Public Class ViewTests
         Using f = OpenForm()
             Pick(f, WriteFile(NewFolder(), "one.ico", WindowsIcon(1, {Color.Red}, 16)))
             f.SaveFileDialog1.FilterIndex = 3
+            f.SaveFileDialog1.InitialDirectory = Path.GetDirectoryName(target)
             Answering("Save", Sub() f.ToolStripMenuItem5.PerformClick(), target)
         End Using
         Using saved As Image = Image.FromFile(target)
