@@ -86,8 +86,8 @@ Public Class Form1
             Button2.Enabled = False
 
             ' Reserved word 0 and type 1 mark a Windows icon; type 2 is handled as a cursor
-            ' further down.
-            If bytes(0) = &H0 And bytes(1) = &H0 And bytes(2) = &H1 And bytes(3) = &H0 Then 'icon in correct WIndows ICO format
+            ' further down. A file shorter than the 6-byte header is neither.
+            If bytes.Length > 5 AndAlso (bytes(0) = &H0 And bytes(1) = &H0 And bytes(2) = &H1 And bytes(3) = &H0) Then 'icon in correct WIndows ICO format
 
 
                 ' Only the low byte of the 16-bit image count is read.
@@ -294,7 +294,7 @@ Public Class Form1
                     PictureBox1.Size = New Size(827, 542)
                 End Try
 
-            ElseIf bytes(0) = &H0 And bytes(1) = &H0 And bytes(2) = &H2 And bytes(3) = &H0 Then
+            ElseIf bytes.Length > 5 AndAlso (bytes(0) = &H0 And bytes(1) = &H0 And bytes(2) = &H2 And bytes(3) = &H0) Then
                 'bytes:2 should be 2 (cursor)
                 counter2 += 1
                 ' The cursor is copied and byte 2 is set to 1 so the copy is typed as an icon for
@@ -812,8 +812,11 @@ Public Class Form1
         End If
 
         isBusy = True
-        ConvertFiles()
-        isBusy = False
+        Try
+            ConvertFiles()
+        Finally
+            isBusy = False
+        End Try
     End Sub
 
     Private Sub ConvertFiles()

@@ -89,6 +89,15 @@ Public Class ViewTests
             Assert.Equal(1, Answering("OK", Sub() Pick(f, broken)))
             Assert.Null(f.PictureBox1.Image)
             Assert.Equal(broken & ";  8", f.ToolStripStatusLabel1.Text)
+
+            Dim empty As String = WriteFile(folder, "empty.ico", New Byte() {})
+            Pick(f, empty)
+            Assert.Equal(empty & ";  0", f.ToolStripStatusLabel1.Text)
+
+            ' A fault that ends the view leaves the list usable.
+            Assert.ThrowsAny(Of Exception)(Sub() Pick(f, WriteFile(folder, "bad.ico", Text.Encoding.ASCII.GetBytes("30 x 30".PadRight(629)))))
+            f.lstFiles.SelectedIndex = f.lstFiles.Items.IndexOf("empty.ico")
+            Assert.Equal(empty & ";  0", f.ToolStripStatusLabel1.Text)
         End Using
     End Sub
 
