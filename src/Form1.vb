@@ -551,11 +551,11 @@ Public Class Form1
 
                 i = 0
 
-                ' i reaches 2 only when exactly one "DATA" line comes before the first "MASK"
-                ' line. Lines after MASK are not inspected.
+                ' i reaches 2 only when a "DATA" line comes before the first "MASK" line. Lines
+                ' after MASK are not inspected.
                 For j As Integer = 0 To allLines.Length - 1
                     If allLines(j) = "DATA" Then
-                        i += 1
+                        i = 1
                     End If
                     If allLines(j) = "MASK" Then
                         i += 1

@@ -68,6 +68,9 @@ Public Class ViewTests
 
             Pick(f, WriteFile(folder, "sprite.ico", Text.Encoding.ASCII.GetBytes("DATA" & vbCrLf & " X" & vbCrLf & "X " & vbCrLf & "MASK" & vbCrLf & "XX" & vbCrLf)))
             Assert.Equal({0, black, black, 0, 0}, {Pixel(f, 5, 5), Pixel(f, 6, 5), Pixel(f, 5, 6), Pixel(f, 6, 6), Pixel(f, 5, 7)})
+
+            Pick(f, WriteFile(folder, "nomask.ico", Text.Encoding.ASCII.GetBytes("DATA" & vbCrLf & "X" & vbCrLf & "DATA" & vbCrLf)))
+            Assert.Null(f.PictureBox1.Image)
         End Using
     End Sub
 
