@@ -211,9 +211,10 @@ Public Class Form1
                 ' OS2 bitmap header
                 iconFormat = "OS2 Bitmap Array"
                 Try
-                    ' File.Copy does not overwrite here. If the copy already exists the exception
-                    ' is swallowed and that earlier copy is converted again.
-                    File.Copy(filePath, Application.StartupPath & "\" & "temp-" & secondaryFilename)
+                    ' The copy replaces one of an earlier file of the same name, whose converted
+                    ' parts are removed.
+                    File.Copy(filePath, Application.StartupPath & "\" & "temp-" & secondaryFilename, True)
+                    DeleteFilesAndDirectory(Application.StartupPath & "\", New String() {"temp-" & secondaryFilename & ".0*.os2.ico"}, False)
                 Catch
                 End Try
 
@@ -1075,7 +1076,8 @@ Public Class Form1
             ' format, and its first part is shown.
             iconFormat = "OS2 Bitmap Array"
             Try
-                File.Copy(filePath, Application.StartupPath & "\" & "temp-" & secondaryFilename)
+                File.Copy(filePath, Application.StartupPath & "\" & "temp-" & secondaryFilename, True)
+                DeleteFilesAndDirectory(Application.StartupPath & "\", New String() {"temp-" & secondaryFilename & ".0*.os2.ico"}, False)
             Catch
             End Try
 

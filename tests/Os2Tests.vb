@@ -35,19 +35,19 @@ Public Class Os2Tests
         Return icon.Headers.Concat(icon.Bits).ToArray()
     End Function
 
-    ''' <summary>A bitmap array of two colour icons: both headers first, then their bits.</summary>
-    Private Shared Function ArrayFile() As Byte()
-        Dim first = ColourIcon(8, Color.Red, 144)
-        Dim second = ColourIcon(16, Color.Blue, 144 + first.Bits.Length)
+    ''' <summary>A bitmap array of square colour icons: every header first, then their bits.</summary>
+    Private Shared Function ArrayFile(ParamArray members() As (Size As Integer, Colour As Color)) As Byte()
         Dim data As New MemoryStream()
         Dim w As New BinaryWriter(data)
-        For Each member In {(Icon:=first, NextHeader:=72), (Icon:=second, NextHeader:=0)}
+        Dim bits As New List(Of Byte)
+        For n As Integer = 0 To members.Length - 1
+            Dim icon = ColourIcon(members(n).Size, members(n).Colour, 72 * members.Length + bits.Count)
             w.Write(Text.Encoding.ASCII.GetBytes("BA"))
-            w.Write(14) : w.Write(member.NextHeader) : w.Write(0)
-            w.Write(member.Icon.Headers)
+            w.Write(14) : w.Write(If(n = members.Length - 1, 0, 72 * (n + 1))) : w.Write(0)
+            w.Write(icon.Headers)
+            bits.AddRange(icon.Bits)
         Next
-        w.Write(first.Bits)
-        w.Write(second.Bits)
+        w.Write(bits.ToArray())
         Return data.ToArray()
     End Function
 
@@ -68,12 +68,17 @@ Public Class Os2Tests
     <Fact>
     Public Sub ABitmapArrayShowsEachPartWithNext()
         Using f = OpenForm()
-            Pick(f, WriteFile(NewFolder(), "array.ico", ArrayFile()))
+            Pick(f, WriteFile(NewFolder(), "array.ico", ArrayFile((8, Color.Red), (16, Color.Blue))))
             Assert.Equal("Image: 1/2", f.Label1.Text)
             AssertShown(f, 8, Color.Red)
             f.Button1.PerformClick()
             Assert.Equal("Image: 2/2", f.Label1.Text)
             AssertShown(f, 16, Color.Blue)
+
+            ' An array of the same name from another folder shows its own parts.
+            Pick(f, WriteFile(NewFolder(), "array.ico", ArrayFile((8, Color.Lime))))
+            Assert.Equal("Image: 1/1", f.Label1.Text)
+            AssertShown(f, 8, Color.Lime)
         End Using
     End Sub
 
@@ -81,11 +86,12 @@ Public Class Os2Tests
     Public Sub BatchSaveWritesEachFirstPartAsPng()
         Dim folder As String = NewFolder()
         Using f = OpenForm()
-            Run(f, "addFiles", CObj(New String() {WriteFile(folder, "batch-array.ico", ArrayFile()), WriteFile(folder, "batch-icon.ico", IconFile(8, Color.Lime))}))
+            Run(f, "addFiles", CObj(New String() {WriteFile(folder, "batch-array.ico", ArrayFile((8, Color.Red), (16, Color.Blue))), WriteFile(folder, "batch-icon.ico", IconFile(8, Color.Lime)), WriteFile(NewFolder(), "batch-icon.ico", IconFile(8, Color.Blue))}))
             f.Button3.PerformClick()
             Dim saved = Directory.GetFiles(Path.Combine(Application.StartupPath, "temp-icoview"), "batch-*.png").Select(Function(p) Path.GetFileName(p).Split("-"c)(1)).ToArray()
-            Assert.Equal({"array.ico", "icon.ico"}, saved.OrderBy(Function(n) n).ToArray())
-            AssertShown(f, 8, Color.Lime)
+            Assert.Equal({"array.ico", "icon.ico", "icon.ico"}, saved.OrderBy(Function(n) n).ToArray())
+            ' The last file shares its name with one listed before it.
+            AssertShown(f, 8, Color.Blue)
         End Using
     End Sub
 
