@@ -403,6 +403,8 @@ Public Class Form1
                         Dim iX As Integer = (j - 1) Mod 25
                         Dim iY As Integer = CInt(Int((j - 1) / 25))
                         g.FillRectangle(b, (iY * 1) + 4, (4 + iX * 1), 1, 1)
+                        b.Dispose()
+                        g.Dispose()
 
                     Next
 
@@ -446,6 +448,8 @@ Public Class Form1
                         Dim iY As Integer = j
 
                         g.FillRectangle(b, (iX * 1) + 4, (4 + iY * 1), 1, 1)
+                        b.Dispose()
+                        g.Dispose()
 
                         i += 1
 
@@ -493,6 +497,8 @@ Public Class Form1
 
 
                     g.FillRectangle(b, (iX * 1) + 4, (4 + iY * 1), 1, 1)
+                    b.Dispose()
+                    g.Dispose()
 
                     i += 1
                     iX += 1
@@ -536,6 +542,8 @@ Public Class Form1
                     Dim b As New SolidBrush(argb)
 
                     g.FillRectangle(b, (iX * 1) + 4, (4 + iY * 1), 1, 1)
+                    b.Dispose()
+                    g.Dispose()
 
 
 
@@ -612,6 +620,8 @@ Public Class Form1
 
 
                         g.FillRectangle(b, (iX * 1) + 4, (4 + iY * 1), 1, 1)
+                        b.Dispose()
+                        g.Dispose()
 
                         i += 1
                         iX += 1
@@ -966,7 +976,7 @@ Public Class Form1
                 process.StartInfo.UseShellExecute = False
                 ' Part file names use the zero-based part index, so the third part is read from
                 ' ".002.os2.ico".
-                process.StartInfo.Arguments = """" & Application.StartupPath & "\temp-" & secondaryFilename & ".00" & (os2iconIndex - 1).ToString & ".os2.ico""" & " -opt char:output=image -t """ & Application.StartupPath & "\temp-icoview\" & secondaryFilename & "-" & counter1.ToString & ".png"""
+                process.StartInfo.Arguments = """" & Application.StartupPath & "\temp-" & secondaryFilename & "." & (os2iconIndex - 1).ToString("000") & ".os2.ico""" & " -opt char:output=image -t """ & Application.StartupPath & "\temp-icoview\" & secondaryFilename & "-" & counter1.ToString & ".png"""
                 If process.Start Then
                     process.WaitForExit(30000)
                     If Not process.HasExited Then
