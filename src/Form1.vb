@@ -651,10 +651,12 @@ Public Class Form1
         If isBusy Then
             isCancelled = True
             e.Cancel = True
-        ElseIf e.CloseReason <> CloseReason.ApplicationExitCall Then
-            ' Application.Exit raises FormClosing again under Mono; that call has nothing to add.
+        Else
             SaveSettings()
-            System.Windows.Forms.Application.Exit()
+            ' Application.Exit raises FormClosing again under Mono; that call only saves.
+            If e.CloseReason <> CloseReason.ApplicationExitCall Then
+                System.Windows.Forms.Application.Exit()
+            End If
 
         End If
     End Sub

@@ -63,8 +63,8 @@ Public Class ListTests
         Using f = OpenForm()
             SetField(f, "primaryDirName", folder)
             f.TextBox2.Text = "*.bmp"
-            Run(f, "SaveSettings")
-            ' Application.Exit, after Exit or closing the window, raises FormClosing once more.
+            ' Application.Exit raises FormClosing: after Exit or closing the window, and when the
+            ' runtime ends the program on an unhandled exception.
             Run(f, "Form1_FormClosing", f, New FormClosingEventArgs(CloseReason.ApplicationExitCall, False))
             Assert.False(f.IsDisposed)
         End Using
