@@ -4,14 +4,14 @@ Public Class Form1
     Dim isCancelled As Boolean
     Dim isBusy As Boolean
     ''' <summary>
-    ''' One-based parallel arrays: full paths, and in primaryFolderNames2 the folder of each path
+    ''' One-based parallel arrays: full paths, and in folderNames the folder of each path
     ''' for the tooltip. Both are kept one element longer than the list.
     ''' </summary>
-    Dim primaryFolderNames() As String = Array.Empty(Of String)()
-    Dim primaryFolderNames2() As String = Array.Empty(Of String)()
-    Dim primaryDirName As String
-    Dim secondaryFilename As String
-    Dim secondaryFilter As String
+    Dim filePaths() As String = Array.Empty(Of String)()
+    Dim folderNames() As String = Array.Empty(Of String)()
+    Dim dirName As String
+    Dim currentFileName As String
+    Dim filter As String
     Dim iconFormat As String
     Dim iconIndex As Integer
     Dim totalIconCount As Integer
@@ -35,13 +35,13 @@ Public Class Form1
         Dim bytes() As Byte
         Dim allLines() As String
         Dim asciiData As String
-        Dim secondaryFilename As String
-        Dim secondaryFilesize As Long
+        Dim fileName As String
+        Dim fileSize As Long
         Dim i As Integer
 
 
         ' The path arrays are one-based. Slot 0 stays empty, so list item n is stored at n + 1.
-        filePath = primaryFolderNames(lstFiles.SelectedIndex + 1)
+        filePath = filePaths(lstFiles.SelectedIndex + 1)
 
         If My.Computer.FileSystem.FileExists(filePath) = False Then
             MessageBox.Show("File Not Found: " & filePath)
@@ -57,11 +57,11 @@ Public Class Form1
 
         extension = New FileInfo(filePath).Extension.ToLower.TrimStart("."c)
 
-        secondaryFilename = New FileInfo(filePath).Name
+        fileName = New FileInfo(filePath).Name
 
-        secondaryFilesize = New FileInfo(filePath).Length
+        fileSize = New FileInfo(filePath).Length
 
-        Me.secondaryFilename = secondaryFilename
+        currentFileName = fileName
 
         bytes = File.ReadAllBytes(filePath)
 
@@ -184,7 +184,7 @@ Public Class Form1
                     process.StartInfo.FileName = Application.StartupPath & "\deark.exe"
                     process.StartInfo.CreateNoWindow = True
                     process.StartInfo.UseShellExecute = False
-                    process.StartInfo.Arguments = """" & filePath & """ -opt char:output=image -t """ & Application.StartupPath & "\temp-icoview\" & secondaryFilename & "-" & counter1.ToString & ".png"""
+                    process.StartInfo.Arguments = """" & filePath & """ -opt char:output=image -t """ & Application.StartupPath & "\temp-icoview\" & fileName & "-" & counter1.ToString & ".png"""
                     If process.Start Then
                         ' Waits at most 30 seconds for the converter, then kills it so the
                         ' interface does not hang.
@@ -199,7 +199,7 @@ Public Class Form1
 
 
                 Try
-                    PictureBox1.Image = System.Drawing.Image.FromFile(Application.StartupPath & "/temp-icoview/" & secondaryFilename & "-" & counter1.ToString & ".png")
+                    PictureBox1.Image = System.Drawing.Image.FromFile(Application.StartupPath & "/temp-icoview/" & fileName & "-" & counter1.ToString & ".png")
                 Catch
                     ToolStripStatusLabel1.Text = filePath
                     MsgBox("Error!")
@@ -213,8 +213,8 @@ Public Class Form1
                 Try
                     ' The copy replaces one of an earlier file of the same name, whose converted
                     ' parts are removed.
-                    File.Copy(filePath, Application.StartupPath & "\" & "temp-" & secondaryFilename, True)
-                    DeleteFilesAndDirectory(Application.StartupPath & "\", New String() {"temp-" & secondaryFilename & ".0*.os2.ico"}, False)
+                    File.Copy(filePath, Application.StartupPath & "\" & "temp-" & fileName, True)
+                    DeleteFilesAndDirectory(Application.StartupPath & "\", New String() {"temp-" & fileName & ".0*.os2.ico"}, False)
                 Catch
                 End Try
 
@@ -224,7 +224,7 @@ Public Class Form1
                     process.StartInfo.WorkingDirectory = Application.StartupPath
                     process.StartInfo.CreateNoWindow = True
                     process.StartInfo.UseShellExecute = False
-                    process.StartInfo.Arguments = """temp-" & secondaryFilename & """ -k"
+                    process.StartInfo.Arguments = """temp-" & fileName & """ -k"
                     If process.Start Then
                         process.WaitForExit(30000)
                         If Not process.HasExited Then
@@ -233,17 +233,17 @@ Public Class Form1
                     End If
                 End Using
 
-                Dim fileName As String = ""
+                Dim partName As String = ""
                 i = 0
 
                 ' Counts the parts the converter wrote next to the copy. The Do loop counts the
                 ' first result unconditionally, so the count is at least 1.
-                fileName = Dir(Application.StartupPath & "\temp-" & secondaryFilename & ".0*.os2.ico")
+                partName = Dir(Application.StartupPath & "\temp-" & fileName & ".0*.os2.ico")
 
                 Do
                     i += 1
-                    fileName = Dir()
-                Loop While fileName <> ""
+                    partName = Dir()
+                Loop While partName <> ""
 
 
                 os2totalIconCount = i
@@ -264,7 +264,7 @@ Public Class Form1
                     process.StartInfo.CreateNoWindow = True
                     process.StartInfo.UseShellExecute = False
                     ' The first part of the array is converted; Button1 converts the others.
-                    process.StartInfo.Arguments = """" & Application.StartupPath & "\temp-" & secondaryFilename & ".000.os2.ico""" & " -opt char:output=image -t """ & Application.StartupPath & "\temp-icoview\" & secondaryFilename & "-" & counter1.ToString & ".png"""
+                    process.StartInfo.Arguments = """" & Application.StartupPath & "\temp-" & fileName & ".000.os2.ico""" & " -opt char:output=image -t """ & Application.StartupPath & "\temp-icoview\" & fileName & "-" & counter1.ToString & ".png"""
                     If process.Start Then
                         process.WaitForExit(30000)
                         If Not process.HasExited Then
@@ -275,7 +275,7 @@ Public Class Form1
                 End Using
 
                 Try
-                    PictureBox1.Image = System.Drawing.Image.FromFile(Application.StartupPath & "/temp-icoview/" & secondaryFilename & "-" & counter1.ToString & ".png")
+                    PictureBox1.Image = System.Drawing.Image.FromFile(Application.StartupPath & "/temp-icoview/" & fileName & "-" & counter1.ToString & ".png")
                 Catch
                     ToolStripStatusLabel1.Text = filePath
                     MsgBox("Error!")
@@ -367,7 +367,7 @@ Public Class Form1
                     PictureBox1.Size = New Size(827, 542)
                 End Try
 
-            ElseIf secondaryFilesize = 625 Then
+            ElseIf fileSize = 625 Then
                 'MY ORIGINAL LOGIC
                 'ICO 625 bytes in Win98 Icon Editor
                 'no header - no empty scanlines
@@ -413,7 +413,7 @@ Public Class Form1
 
                 End If
 
-            ElseIf secondaryFilesize = 629 Then
+            ElseIf fileSize = 629 Then
 
                 'ICO 625 BYTES +4, so 1 byte per scanline (size byte)
 
@@ -458,7 +458,7 @@ Public Class Form1
 
                 PictureBox1.Image = bmp
 
-            ElseIf secondaryFilename.ToLower = "kamera.ico" Then
+            ElseIf fileName.ToLower = "kamera.ico" Then
 
                 'kamera ICON
                 Dim bmp As New System.Drawing.Bitmap(500, 500)
@@ -507,7 +507,7 @@ Public Class Form1
 
                 PictureBox1.Image = bmp
 
-            ElseIf secondaryFilename.ToLower = "sample1.ico" Or secondaryFilename.ToLower = "sample2.ico" Then
+            ElseIf fileName.ToLower = "sample1.ico" Or fileName.ToLower = "sample2.ico" Then
                 'Sample1.ico
                 Dim bmp As New System.Drawing.Bitmap(500, 500)
 
@@ -639,7 +639,7 @@ Public Class Form1
 
 
         ' Status shows the path and the file size in bytes.
-        ToolStripStatusLabel1.Text = filePath & ";  " & secondaryFilesize.ToString
+        ToolStripStatusLabel1.Text = filePath & ";  " & fileSize.ToString
         Me.Cursor = Cursors.Default
 
     End Sub
@@ -662,9 +662,9 @@ Public Class Form1
     End Sub
 
     Private Sub SaveSettings()
-        My.Settings.dirName = primaryDirName
-        secondaryFilter = TextBox2.Text
-        My.Settings.filter = secondaryFilter
+        My.Settings.dirName = dirName
+        filter = TextBox2.Text
+        My.Settings.filter = filter
         My.Settings.Save()
     End Sub
 
@@ -695,15 +695,15 @@ Public Class Form1
             For Each filename As String In filenames
                 ' Paths already in the list are skipped, so adding the same file twice leaves one
                 ' entry.
-                If primaryFolderNames.Contains(filename) = False Then
+                If filePaths.Contains(filename) = False Then
                     ' Keeps the form responsive so Escape can set isCancelled during long loads.
                     System.Windows.Forms.Application.DoEvents()
                     Dim info As New FileInfo(filename)
                     ' Growing to index + 2 keeps slot 0 empty and puts the new path at index + 1.
-                    Array.Resize(primaryFolderNames, index + 2)
-                    Array.Resize(primaryFolderNames2, index + 2)
-                    primaryFolderNames(index + 1) = filename
-                    primaryFolderNames2(index + 1) = info.DirectoryName
+                    Array.Resize(filePaths, index + 2)
+                    Array.Resize(folderNames, index + 2)
+                    filePaths(index + 1) = filename
+                    folderNames(index + 1) = info.DirectoryName
                     lstFiles.Items.Add(info.Name)
                     index += 1
 
@@ -729,8 +729,8 @@ Public Class Form1
             If MessageBox.Show("Do you want to clear the list?", "Confirmation", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.Yes Then
 
                 lstFiles.Items.Clear()
-                primaryFolderNames = Array.Empty(Of String)()
-                primaryFolderNames2 = Array.Empty(Of String)()
+                filePaths = Array.Empty(Of String)()
+                folderNames = Array.Empty(Of String)()
                 PictureBox1.Image = Nothing
                 ToolStripStatusLabel1.Text = ""
                 Label3.Text = "Add files!"
@@ -747,12 +747,12 @@ Public Class Form1
         End If
 
         With FolderBrowserDialog1
-            .SelectedPath = primaryDirName
+            .SelectedPath = dirName
             If .ShowDialog = System.Windows.Forms.DialogResult.OK Then
-                primaryDirName = .SelectedPath
+                dirName = .SelectedPath
                 Label3.Text = "Loading!"
                 ConfigControls(False)
-                LoadFilesFromFolder(primaryDirName)
+                LoadFilesFromFolder(dirName)
                 ' The load runs until the whole tree is scanned, not just the first subfolder.
                 isBusy = False
                 ConfigControls(True)
@@ -781,11 +781,11 @@ Public Class Form1
             isBusy = True
             isCancelled = False
 
-            secondaryFilter = TextBox2.Text
+            filter = TextBox2.Text
 
             ' The filter text is a GetFiles search pattern and applies to every folder in the
             ' tree.
-            addFiles(Directory.GetFiles(folderPath, secondaryFilter))
+            addFiles(Directory.GetFiles(folderPath, filter))
             For Each dir As String In Directory.GetDirectories(folderPath)
 
                 System.Windows.Forms.Application.DoEvents()
@@ -844,7 +844,7 @@ Public Class Form1
         End If
 
         If e.Button = System.Windows.Forms.MouseButtons.Left Then
-            filePath = primaryFolderNames(lstFiles.SelectedIndex + 1)
+            filePath = filePaths(lstFiles.SelectedIndex + 1)
             System.Diagnostics.Process.Start(filePath)
         End If
 
@@ -858,10 +858,10 @@ Public Class Form1
 
         CleanTempFiles()
 
-        primaryDirName = My.Settings.dirName
+        dirName = My.Settings.dirName
 
-        secondaryFilter = My.Settings.filter
-        TextBox2.Text = secondaryFilter
+        filter = My.Settings.filter
+        TextBox2.Text = filter
 
     End Sub
 
@@ -926,11 +926,11 @@ Public Class Form1
             ' Check to see if it's the same item as the last tooltip
             If idx < lstFiles.Items.Count Then
                 ' Slot 0 is empty, hence idx + 1. The tooltip is set only when the folder changes.
-                If ToolTip1.GetToolTip(lstFiles) = primaryFolderNames2(idx + 1) Then
+                If ToolTip1.GetToolTip(lstFiles) = folderNames(idx + 1) Then
                     ' Nothing has to change
                 Else
                     ' Apply the tooltip to the ListBox for the object
-                    ToolTip1.SetToolTip(lstFiles, primaryFolderNames2(idx + 1))
+                    ToolTip1.SetToolTip(lstFiles, folderNames(idx + 1))
                 End If
             End If
         End If
@@ -978,7 +978,7 @@ Public Class Form1
                 process.StartInfo.UseShellExecute = False
                 ' Part file names use the zero-based part index, so the third part is read from
                 ' ".002.os2.ico".
-                process.StartInfo.Arguments = """" & Application.StartupPath & "\temp-" & secondaryFilename & "." & (os2iconIndex - 1).ToString("000") & ".os2.ico""" & " -opt char:output=image -t """ & Application.StartupPath & "\temp-icoview\" & secondaryFilename & "-" & counter1.ToString & ".png"""
+                process.StartInfo.Arguments = """" & Application.StartupPath & "\temp-" & currentFileName & "." & (os2iconIndex - 1).ToString("000") & ".os2.ico""" & " -opt char:output=image -t """ & Application.StartupPath & "\temp-icoview\" & currentFileName & "-" & counter1.ToString & ".png"""
                 If process.Start Then
                     process.WaitForExit(30000)
                     If Not process.HasExited Then
@@ -988,9 +988,9 @@ Public Class Form1
             End Using
 
             Try
-                PictureBox1.Image = System.Drawing.Image.FromFile(Application.StartupPath & "/temp-icoview/" & secondaryFilename & "-" & counter1.ToString & ".png")
+                PictureBox1.Image = System.Drawing.Image.FromFile(Application.StartupPath & "/temp-icoview/" & currentFileName & "-" & counter1.ToString & ".png")
             Catch
-                ToolStripStatusLabel1.Text = primaryFolderNames(lstFiles.SelectedIndex + 1)
+                ToolStripStatusLabel1.Text = filePaths(lstFiles.SelectedIndex + 1)
                 MsgBox("Error!")
                 PictureBox1.Size = New Size(827, 542)
             End Try
@@ -1009,7 +1009,7 @@ Public Class Form1
             Exit Sub
         End If
 
-        filePath = primaryFolderNames(lstFiles.SelectedIndex + 1)
+        filePath = filePaths(lstFiles.SelectedIndex + 1)
 
         bytes = File.ReadAllBytes(filePath)
 
@@ -1078,18 +1078,18 @@ Public Class Form1
         My.Computer.FileSystem.CreateDirectory(Application.StartupPath & "\temp-icoview")
 
         ' Starts at 1 because slot 0 of the path array is empty.
-        For idx As Integer = 1 To primaryFolderNames.Length - 1
+        For idx As Integer = 1 To filePaths.Length - 1
 
-            filePath = primaryFolderNames(idx)
+            filePath = filePaths(idx)
 
-            Dim secondaryFilename As String = New FileInfo(filePath).Name
+            Dim fileName As String = New FileInfo(filePath).Name
 
             ' Every listed file goes through the OS/2 bitmap array conversion, whatever its
             ' format, and its first part is shown.
             iconFormat = "OS2 Bitmap Array"
             Try
-                File.Copy(filePath, Application.StartupPath & "\" & "temp-" & secondaryFilename, True)
-                DeleteFilesAndDirectory(Application.StartupPath & "\", New String() {"temp-" & secondaryFilename & ".0*.os2.ico"}, False)
+                File.Copy(filePath, Application.StartupPath & "\" & "temp-" & fileName, True)
+                DeleteFilesAndDirectory(Application.StartupPath & "\", New String() {"temp-" & fileName & ".0*.os2.ico"}, False)
             Catch
             End Try
 
@@ -1098,7 +1098,7 @@ Public Class Form1
                 process.StartInfo.WorkingDirectory = Application.StartupPath
                 process.StartInfo.CreateNoWindow = True
                 process.StartInfo.UseShellExecute = False
-                process.StartInfo.Arguments = """temp-" & secondaryFilename & """ -k"
+                process.StartInfo.Arguments = """temp-" & fileName & """ -k"
                 If process.Start Then
                     process.WaitForExit(30000)
                     If Not process.HasExited Then
@@ -1108,17 +1108,17 @@ Public Class Form1
             End Using
 
 
-            Dim fileName As String
+            Dim partName As String
             Dim i As Integer
-            fileName = ""
+            partName = ""
             i = 0
 
-            fileName = Dir(Application.StartupPath & "\temp-" & secondaryFilename & ".0*.os2.ico")
+            partName = Dir(Application.StartupPath & "\temp-" & fileName & ".0*.os2.ico")
 
             Do
                 i += 1
-                fileName = Dir()
-            Loop While fileName <> ""
+                partName = Dir()
+            Loop While partName <> ""
 
 
             os2totalIconCount = i
@@ -1138,7 +1138,7 @@ Public Class Form1
                 process.StartInfo.FileName = Application.StartupPath & "\deark.exe"
                 process.StartInfo.CreateNoWindow = True
                 process.StartInfo.UseShellExecute = False
-                process.StartInfo.Arguments = """" & Application.StartupPath & "\temp-" & secondaryFilename & ".000.os2.ico""" & " -opt char:output=image -t """ & Application.StartupPath & "\temp-icoview\" & secondaryFilename & "-" & counter1.ToString & ".png"""
+                process.StartInfo.Arguments = """" & Application.StartupPath & "\temp-" & fileName & ".000.os2.ico""" & " -opt char:output=image -t """ & Application.StartupPath & "\temp-icoview\" & fileName & "-" & counter1.ToString & ".png"""
                 If process.Start Then
                     process.WaitForExit(30000)
 
@@ -1149,7 +1149,7 @@ Public Class Form1
             End Using
 
             Try
-                PictureBox1.Image = System.Drawing.Image.FromFile(Application.StartupPath & "/temp-icoview/" & secondaryFilename & "-" & counter1.ToString & ".png")
+                PictureBox1.Image = System.Drawing.Image.FromFile(Application.StartupPath & "/temp-icoview/" & fileName & "-" & counter1.ToString & ".png")
             Catch
                 ToolStripStatusLabel1.Text = filePath
                 MsgBox("Error!")

@@ -36,7 +36,7 @@ Public Class ListTests
         WriteFile(Path.Combine(folder, "sub"), "c.ico", New Byte() {1})
         Using f = OpenForm()
             f.TextBox2.Text = "*.ico"
-            SetField(f, "primaryDirName", folder)
+            SetField(f, "dirName", folder)
             Answering("OK", Sub() f.btnFromfolder.PerformClick())
             Assert.Equal(New Object() {"a.ico", "c.ico"}, f.lstFiles.Items.Cast(Of Object)().OrderBy(Function(n) n).ToArray())
             Assert.Equal("Ready!", f.Label3.Text)
@@ -61,7 +61,7 @@ Public Class ListTests
     Public Sub SavedFolderAndFilterComeBackAtTheNextStart()
         Dim folder As String = NewFolder()
         Using f = OpenForm()
-            SetField(f, "primaryDirName", folder)
+            SetField(f, "dirName", folder)
             f.TextBox2.Text = "*.bmp"
             ' Application.Exit raises FormClosing: after Exit or closing the window, and when the
             ' runtime ends the program on an unhandled exception.
@@ -71,7 +71,7 @@ Public Class ListTests
         ICOView.My.Settings.Reload()
         Using f = OpenForm()
             Assert.Equal("*.bmp", f.TextBox2.Text)
-            Assert.Equal(folder, GetField(f, "primaryDirName"))
+            Assert.Equal(folder, GetField(f, "dirName"))
         End Using
     End Sub
 End Class
