@@ -18,11 +18,11 @@ Public Class Form1
     Dim os2totalIconCount As Integer
     Dim os2iconIndex As Integer
     ''' <summary>
-    ''' counter1 gives each extracted or converted image file a unique name; counter2 does the same
-    ''' for cursor copies.
+    ''' imageCounter gives each extracted or converted image file a unique name; cursorCounter
+    ''' does the same for cursor copies.
     ''' </summary>
-    Dim counter1 As Integer = 0
-    Dim counter2 As Integer = 0
+    Dim imageCounter As Integer = 0
+    Dim cursorCounter As Integer = 0
     ''' <summary>
     ''' Running byte length of the images already extracted from the current Windows icon. It must
     ''' be reset to 0 whenever iconIndex returns to 1.
@@ -156,12 +156,12 @@ Public Class Form1
                         newBytes(18) = &H16
                         newBytes(19) = &H0
                         newBytes(20) = &H0
-                        counter1 += 1
+                        imageCounter += 1
                         ' Image.FromFile keeps the file open while the image is shown. Each
-                        ' extraction therefore gets a new name through counter1 instead of
-                        ' overwriting the previous file.
-                        System.IO.File.WriteAllBytes(Application.StartupPath & "\temp-icoview\temp" & counter1.ToString & ".ico", newBytes)
-                        PictureBox1.Image = System.Drawing.Image.FromFile(Application.StartupPath & "/temp-icoview/temp" & counter1.ToString & ".ico")
+                        ' extraction therefore gets a new name through imageCounter instead
+                        ' of overwriting the previous file.
+                        System.IO.File.WriteAllBytes(Application.StartupPath & "\temp-icoview\temp" & imageCounter.ToString & ".ico", newBytes)
+                        PictureBox1.Image = System.Drawing.Image.FromFile(Application.StartupPath & "/temp-icoview/temp" & imageCounter.ToString & ".ico")
                         Button1.Visible = True
 
                     End If
@@ -178,13 +178,13 @@ Public Class Form1
                 Button1.Visible = False
                 iconFormat = "OS2"
 
-                counter1 += 1
+                imageCounter += 1
 
                 Using process As New Process()
                     process.StartInfo.FileName = Application.StartupPath & "\deark.exe"
                     process.StartInfo.CreateNoWindow = True
                     process.StartInfo.UseShellExecute = False
-                    process.StartInfo.Arguments = """" & filePath & """ -opt char:output=image -t """ & Application.StartupPath & "\temp-icoview\" & fileName & "-" & counter1.ToString & ".png"""
+                    process.StartInfo.Arguments = """" & filePath & """ -opt char:output=image -t """ & Application.StartupPath & "\temp-icoview\" & fileName & "-" & imageCounter.ToString & ".png"""
                     If process.Start Then
                         ' Waits at most 30 seconds for the converter, then kills it so the
                         ' interface does not hang.
@@ -199,7 +199,7 @@ Public Class Form1
 
 
                 Try
-                    PictureBox1.Image = System.Drawing.Image.FromFile(Application.StartupPath & "/temp-icoview/" & fileName & "-" & counter1.ToString & ".png")
+                    PictureBox1.Image = System.Drawing.Image.FromFile(Application.StartupPath & "/temp-icoview/" & fileName & "-" & imageCounter.ToString & ".png")
                 Catch
                     ToolStripStatusLabel1.Text = filePath
                     MsgBox("Error!")
@@ -257,14 +257,14 @@ Public Class Form1
                     Button1.Visible = False
                 End If
 
-                counter1 += 1
+                imageCounter += 1
 
                 Using process As New Process()
                     process.StartInfo.FileName = Application.StartupPath & "\deark.exe"
                     process.StartInfo.CreateNoWindow = True
                     process.StartInfo.UseShellExecute = False
                     ' The first part of the array is converted; Button1 converts the others.
-                    process.StartInfo.Arguments = """" & Application.StartupPath & "\temp-" & fileName & ".000.os2.ico""" & " -opt char:output=image -t """ & Application.StartupPath & "\temp-icoview\" & fileName & "-" & counter1.ToString & ".png"""
+                    process.StartInfo.Arguments = """" & Application.StartupPath & "\temp-" & fileName & ".000.os2.ico""" & " -opt char:output=image -t """ & Application.StartupPath & "\temp-icoview\" & fileName & "-" & imageCounter.ToString & ".png"""
                     If process.Start Then
                         process.WaitForExit(30000)
                         If Not process.HasExited Then
@@ -275,7 +275,7 @@ Public Class Form1
                 End Using
 
                 Try
-                    PictureBox1.Image = System.Drawing.Image.FromFile(Application.StartupPath & "/temp-icoview/" & fileName & "-" & counter1.ToString & ".png")
+                    PictureBox1.Image = System.Drawing.Image.FromFile(Application.StartupPath & "/temp-icoview/" & fileName & "-" & imageCounter.ToString & ".png")
                 Catch
                     ToolStripStatusLabel1.Text = filePath
                     MsgBox("Error!")
@@ -297,11 +297,11 @@ Public Class Form1
 
             ElseIf bytes.Length > 5 AndAlso (bytes(0) = &H0 And bytes(1) = &H0 And bytes(2) = &H2 And bytes(3) = &H0) Then
                 'bytes:2 should be 2 (cursor)
-                counter2 += 1
+                cursorCounter += 1
                 ' The cursor is copied and byte 2 is set to 1 so the copy is typed as an icon for
                 ' Image.FromFile. The multi-image path below still reads the original bytes.
-                System.IO.File.Copy(filePath, Application.StartupPath & "\temp" & counter2.ToString & ".ico", True)
-                Dim fs As New FileStream(Application.StartupPath & "\temp" & counter2.ToString & ".ico", FileMode.Open)
+                System.IO.File.Copy(filePath, Application.StartupPath & "\temp" & cursorCounter.ToString & ".ico", True)
+                Dim fs As New FileStream(Application.StartupPath & "\temp" & cursorCounter.ToString & ".ico", FileMode.Open)
                 fs.Seek(2, SeekOrigin.Begin)
                 fs.WriteByte(CByte(1))
                 ' The stream must be closed before the copy is opened again below.
@@ -322,7 +322,7 @@ Public Class Form1
 
                     If totalIconCount = 1 Then
                         Button1.Visible = False
-                        PictureBox1.Image = System.Drawing.Image.FromFile(Application.StartupPath & "/temp" & counter2.ToString & ".ico")
+                        PictureBox1.Image = System.Drawing.Image.FromFile(Application.StartupPath & "/temp" & cursorCounter.ToString & ".ico")
 
                     Else
 
@@ -354,9 +354,9 @@ Public Class Form1
                         newBytes(18) = &H16
                         newBytes(19) = &H0
                         newBytes(20) = &H0
-                        counter1 += 1
-                        System.IO.File.WriteAllBytes(Application.StartupPath & "\temp-icoview\temp" & counter1.ToString & ".ico", newBytes)
-                        PictureBox1.Image = System.Drawing.Image.FromFile(Application.StartupPath & "/temp-icoview/temp" & counter1.ToString & ".ico")
+                        imageCounter += 1
+                        System.IO.File.WriteAllBytes(Application.StartupPath & "\temp-icoview\temp" & imageCounter.ToString & ".ico", newBytes)
+                        PictureBox1.Image = System.Drawing.Image.FromFile(Application.StartupPath & "/temp-icoview/temp" & imageCounter.ToString & ".ico")
                         Button1.Visible = True
 
                     End If
@@ -685,14 +685,13 @@ Public Class Form1
         End If
     End Sub
 
-    Private Sub addFiles(ByVal TfileNames As String())
+    Private Sub addFiles(ByVal fileNames As String())
         Try
 
             Dim index As Integer = lstFiles.Items.Count
-            Dim filenames As String() = TfileNames
 
 
-            For Each filename As String In filenames
+            For Each filename As String In fileNames
                 ' Paths already in the list are skipped, so adding the same file twice leaves one
                 ' entry.
                 If filePaths.Contains(filename) = False Then
@@ -767,13 +766,13 @@ Public Class Form1
         End With
     End Sub
 
-    Private Sub ConfigControls(ByVal bool As Boolean)
-        ToolStrip1.Enabled = bool
-        Button2.Enabled = bool
-        lstFiles.Enabled = bool
-        PictureBox1.Enabled = bool
-        TextBox2.Enabled = bool
-        Button1.Enabled = bool
+    Private Sub ConfigControls(ByVal enable As Boolean)
+        ToolStrip1.Enabled = enable
+        Button2.Enabled = enable
+        lstFiles.Enabled = enable
+        PictureBox1.Enabled = enable
+        TextBox2.Enabled = enable
+        Button1.Enabled = enable
     End Sub
 
     Private Sub LoadFilesFromFolder(ByVal folderPath As String)
@@ -869,7 +868,7 @@ Public Class Form1
     ''' directoryPath must end with a backslash, because names returned by Dir are appended to it
     ''' directly.
     ''' </summary>
-    Public Sub DeleteFilesAndDirectory(directoryPath As String, filePatterns As String(), doDelete As Boolean)
+    Public Sub DeleteFilesAndDirectory(directoryPath As String, filePatterns As String(), deleteDirectory As Boolean)
 
         ' Loop door elk bestandspatroon
         For Each filePattern As String In filePatterns
@@ -898,7 +897,7 @@ Public Class Form1
 
         ' Verwijder de map zelf
 
-        If doDelete Then
+        If deleteDirectory Then
             If My.Computer.FileSystem.DirectoryExists(directoryPath) Then
                 ' The folder is removed only if it is empty; any file not matching the patterns
                 ' makes this throw.
@@ -960,7 +959,7 @@ Public Class Form1
 
             ' A new counter value gives the PNG a fresh name, since the previous one may still be
             ' open in the picture box.
-            counter1 += 1
+            imageCounter += 1
 
             os2iconIndex += 1
 
@@ -978,7 +977,7 @@ Public Class Form1
                 process.StartInfo.UseShellExecute = False
                 ' Part file names use the zero-based part index, so the third part is read from
                 ' ".002.os2.ico".
-                process.StartInfo.Arguments = """" & Application.StartupPath & "\temp-" & currentFileName & "." & (os2iconIndex - 1).ToString("000") & ".os2.ico""" & " -opt char:output=image -t """ & Application.StartupPath & "\temp-icoview\" & currentFileName & "-" & counter1.ToString & ".png"""
+                process.StartInfo.Arguments = """" & Application.StartupPath & "\temp-" & currentFileName & "." & (os2iconIndex - 1).ToString("000") & ".os2.ico""" & " -opt char:output=image -t """ & Application.StartupPath & "\temp-icoview\" & currentFileName & "-" & imageCounter.ToString & ".png"""
                 If process.Start Then
                     process.WaitForExit(30000)
                     If Not process.HasExited Then
@@ -988,7 +987,7 @@ Public Class Form1
             End Using
 
             Try
-                PictureBox1.Image = System.Drawing.Image.FromFile(Application.StartupPath & "/temp-icoview/" & currentFileName & "-" & counter1.ToString & ".png")
+                PictureBox1.Image = System.Drawing.Image.FromFile(Application.StartupPath & "/temp-icoview/" & currentFileName & "-" & imageCounter.ToString & ".png")
             Catch
                 ToolStripStatusLabel1.Text = filePaths(lstFiles.SelectedIndex + 1)
                 MsgBox("Error!")
@@ -1132,13 +1131,13 @@ Public Class Form1
                 Button1.Visible = False
             End If
 
-            counter1 += 1
+            imageCounter += 1
 
             Using process As New Process()
                 process.StartInfo.FileName = Application.StartupPath & "\deark.exe"
                 process.StartInfo.CreateNoWindow = True
                 process.StartInfo.UseShellExecute = False
-                process.StartInfo.Arguments = """" & Application.StartupPath & "\temp-" & fileName & ".000.os2.ico""" & " -opt char:output=image -t """ & Application.StartupPath & "\temp-icoview\" & fileName & "-" & counter1.ToString & ".png"""
+                process.StartInfo.Arguments = """" & Application.StartupPath & "\temp-" & fileName & ".000.os2.ico""" & " -opt char:output=image -t """ & Application.StartupPath & "\temp-icoview\" & fileName & "-" & imageCounter.ToString & ".png"""
                 If process.Start Then
                     process.WaitForExit(30000)
 
@@ -1149,7 +1148,7 @@ Public Class Form1
             End Using
 
             Try
-                PictureBox1.Image = System.Drawing.Image.FromFile(Application.StartupPath & "/temp-icoview/" & fileName & "-" & counter1.ToString & ".png")
+                PictureBox1.Image = System.Drawing.Image.FromFile(Application.StartupPath & "/temp-icoview/" & fileName & "-" & imageCounter.ToString & ".png")
             Catch
                 ToolStripStatusLabel1.Text = filePath
                 MsgBox("Error!")
