@@ -128,7 +128,7 @@ Public Class Form1
                         w = 16 * iconIndex - 10
 
                         For j = 1 To 16
-                            newBytes(5 + j - 1 + 1) = bytes(w - 1 + j)
+                            newBytes(5 + j) = bytes(w - 1 + j)
                         Next
                         ' In the copied entry, bytes 14-16 hold the image size and bytes 18-20 its
                         ' offset; only the low three bytes of each are used. The offset cancels
@@ -138,7 +138,7 @@ Public Class Form1
 
                         Dim k As Integer = 0
 
-                        For a As Integer = (newBytes(18) + 256 * newBytes(19) + 65536 * newBytes(20)) To (newBytes(18) + 256 * newBytes(19) + 65536 * newBytes(20) + newBytes(14) + 256 * newBytes(15) + 65536 * newBytes(16) + -1)
+                        For a As Integer = (newBytes(18) + 256 * newBytes(19) + 65536 * newBytes(20)) To (newBytes(18) + 256 * newBytes(19) + 65536 * newBytes(20) + newBytes(14) + 256 * newBytes(15) + 65536 * newBytes(16) - 1)
                             ' The source position ignores the directory offset. It assumes images
                             ' lie back to back right after the directory (6 + 16 * count), with
                             ' previousSize holding the total length of the images already shown.
@@ -303,7 +303,7 @@ Public Class Form1
                 System.IO.File.Copy(filePath, Application.StartupPath & "\temp" & cursorCounter.ToString & ".ico", True)
                 Dim fs As New FileStream(Application.StartupPath & "\temp" & cursorCounter.ToString & ".ico", FileMode.Open)
                 fs.Seek(2, SeekOrigin.Begin)
-                fs.WriteByte(CByte(1))
+                fs.WriteByte(1)
                 ' The stream must be closed before the copy is opened again below.
                 fs.Close()
 
@@ -340,13 +340,13 @@ Public Class Form1
                         w = 16 * iconIndex - 10
 
                         For j = 1 To 16
-                            newBytes(5 + j - 1 + 1) = bytes(w - 1 + j)
+                            newBytes(5 + j) = bytes(w - 1 + j)
                         Next
                         ReDim Preserve newBytes(22 + (newBytes(18) + 256 * newBytes(19) + 65536 * newBytes(20) + newBytes(14) + 256 * newBytes(15) + 65536 * newBytes(16) - 1) - (newBytes(18) + 256 * newBytes(19) + 65536 * newBytes(20)))
 
                         Dim k As Integer = 0
 
-                        For a As Integer = (newBytes(18) + 256 * newBytes(19) + 65536 * newBytes(20)) To (newBytes(18) + 256 * newBytes(19) + 65536 * newBytes(20) + newBytes(14) + 256 * newBytes(15) + 65536 * newBytes(16) + -1)
+                        For a As Integer = (newBytes(18) + 256 * newBytes(19) + 65536 * newBytes(20)) To (newBytes(18) + 256 * newBytes(19) + 65536 * newBytes(20) + newBytes(14) + 256 * newBytes(15) + 65536 * newBytes(16) - 1)
                             newBytes(22 + k) = bytes(k + previousSize + 16 * totalIconCount + 6)
                             k += 1
                         Next
@@ -444,10 +444,7 @@ Public Class Form1
                         Dim blue As Integer = (&HFF0000 And argb) \ 65536
                         Dim b As New SolidBrush(System.Drawing.Color.FromArgb(alpha, red, green, blue))
 
-                        Dim iX As Integer = k
-                        Dim iY As Integer = j
-
-                        g.FillRectangle(b, (iX * 1) + 4, (4 + iY * 1), 1, 1)
+                        g.FillRectangle(b, (k * 1) + 4, (4 + j * 1), 1, 1)
                         b.Dispose()
                         g.Dispose()
 
@@ -591,8 +588,6 @@ Public Class Form1
 
                     ' Skips the four letters of "DATA" and the CR LF after them.
                     i = q + 6
-
-                    Dim jx As Integer = 0
 
                     Do
 
@@ -1030,7 +1025,6 @@ Public Class Form1
             SaveFileDialog1.Filter &= "|Tag Image File Format|*.tif"
             If SaveFileDialog1.ShowDialog <> DialogResult.Cancel Then
                 Dim FileName As String = SaveFileDialog1.FileName
-                Dim imgbtmp As Image = PictureBox1.Image
                 ' FilterIndex is one-based and follows the order of the filter entries above.
                 Select Case SaveFileDialog1.FilterIndex
                     Case 1
@@ -1109,7 +1103,6 @@ Public Class Form1
 
             Dim partName As String
             Dim i As Integer
-            partName = ""
             i = 0
 
             partName = Dir(Application.StartupPath & "\temp-" & fileName & ".0*.os2.ico")
