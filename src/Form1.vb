@@ -482,15 +482,15 @@ Public Class Form1
                     Dim g As Graphics = Graphics.FromImage(bmp)
 
 
-                    Dim argb As Color
+                    Dim pixelColor As Color
                     ' In this text art a space is transparent and any other character is black.
                     If bytes(i) = &H20 Then
-                        argb = Color.Transparent
+                        pixelColor = Color.Transparent
                     Else
-                        argb = Color.Black
+                        pixelColor = Color.Black
                     End If
 
-                    Dim b As New SolidBrush(argb)
+                    Dim b As New SolidBrush(pixelColor)
 
 
                     g.FillRectangle(b, (iX * 1) + 4, (4 + iY * 1), 1, 1)
@@ -528,15 +528,15 @@ Public Class Form1
 
                     Dim g As Graphics = Graphics.FromImage(bmp)
 
-                    Dim argb As Color
+                    Dim pixelColor As Color
                     ' Here '#' and '.' are transparent and any other character is black.
                     If bytes(i) = &H23 Or bytes(i) = &H2E Then 'hekje
-                        argb = Color.Transparent
+                        pixelColor = Color.Transparent
                     Else
-                        argb = Color.Black
+                        pixelColor = Color.Black
                     End If
 
-                    Dim b As New SolidBrush(argb)
+                    Dim b As New SolidBrush(pixelColor)
 
                     g.FillRectangle(b, (iX * 1) + 4, (4 + iY * 1), 1, 1)
                     b.Dispose()
@@ -604,14 +604,14 @@ Public Class Form1
 
                         Dim g As Graphics = Graphics.FromImage(bmp)
 
-                        Dim argb As Color
+                        Dim pixelColor As Color
                         If bytes(i) = &H20 Then
-                            argb = Color.Transparent
+                            pixelColor = Color.Transparent
                         Else
-                            argb = Color.Black
+                            pixelColor = Color.Black
                         End If
 
-                        Dim b As New SolidBrush(argb)
+                        Dim b As New SolidBrush(pixelColor)
 
 
                         g.FillRectangle(b, (iX * 1) + 4, (4 + iY * 1), 1, 1)
