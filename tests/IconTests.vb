@@ -1,4 +1,4 @@
-''' <summary>Windows icons and cursors with several images: jobs 4, 8, 9 and 16.</summary>
+''' <summary>Windows icons and cursors with several images.</summary>
 Public Class IconTests
 
     Private Shared ReadOnly Colours() As Color = {Color.Red, Color.Lime, Color.Blue}

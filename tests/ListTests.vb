@@ -1,6 +1,4 @@
-Imports System.Windows.Forms
-
-''' <summary>Start, the file list and the settings: jobs 1, 2, 3 and 6.</summary>
+''' <summary>Start, the file list and the settings.</summary>
 Public Class ListTests
 
     <Fact>

@@ -1,4 +1,4 @@
-''' <summary>OS/2 icons and bitmap arrays through the converter: jobs 10, 11 and 18.</summary>
+''' <summary>OS/2 icons and bitmap arrays through the converter.</summary>
 Public Class Os2Tests
 
     ''' <summary>

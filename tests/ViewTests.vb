@@ -1,4 +1,4 @@
-''' <summary>Showing, saving and hovering over a listed file: jobs 7, 12, 13, 14, 15, 17 and 20.</summary>
+''' <summary>Showing, saving and hovering over a listed file.</summary>
 Public Class ViewTests
 
     <Fact>
